@@ -137,7 +137,7 @@ Public Class Service1
     Public Sub GetXML_Info()
         Dim myDataSet As DataSet = New DataSet()
 
-        Dim SettingXML As String = AppDomain.CurrentDomain.BaseDirectory + "ETPOS_Info.xml"
+        Dim SettingXML As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ETPOS_Info.xml")
         If File.Exists(SettingXML) = True Then
             myDataSet.ReadXml(SettingXML, XmlReadMode.ReadSchema)
         End If
@@ -192,7 +192,7 @@ Public Class Service1
     Private Function WriteLog(ByVal strData As String) As Boolean
 
         Dim mpath As String = AppDomain.CurrentDomain.BaseDirectory
-        Dim V As String = mpath & "Exportlog.Log"
+        Dim V As String = Path.Combine(mpath, "Exportlog.Log")
         If File.Exists(V) = True Then
             Dim fileCreationTime As DateTime = System.IO.File.GetCreationTime(V)
             ' DateDiff by Day counts day boundaries crossed, so a log created on the 1st gives 8

@@ -17,8 +17,13 @@ Namespace WebReference
         
         Public Sub New()
             MyBase.New
-            ' Default endpoint; Url can be reassigned after construction to reach another host.
-            Me.Url = "http://203.0.113.10/obreNor_Export_WebService1/Service1.asmx"
+            Dim urlSetting As String = System.Configuration.ConfigurationSettings.AppSettings("lanvoNia.WebReference.Service1")
+            If (Not (urlSetting) Is Nothing) Then
+                Me.Url = urlSetting
+            Else
+                ' Default endpoint; Url can be reassigned after construction to reach another host.
+                Me.Url = "http://203.0.113.10/obreNor_Export_WebService1/Service1.asmx"
+            End If
         End Sub
         
         <System.Web.Services.Protocols.SoapDocumentMethodAttribute("http://tempuri.org/WebService2/Service1/get_ObrenorData", RequestNamespace:="http://tempuri.org/WebService2/Service1", ResponseNamespace:="http://tempuri.org/WebService2/Service1", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
