@@ -4,18 +4,12 @@ Imports Xunit
 
 ''' <summary>Jobs 2, 3 and 5 on a Service1 in this process; its settings and log lie beside the tests.</summary>
 Public Class ServiceTests
-    Implements IDisposable
-
     Private ReadOnly service As New Service1
     Private ReadOnly settingsFile As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ETPOS_Info.xml")
     Private ReadOnly logFile As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Exportlog.Log")
 
     Public Sub New()
         service.TimeRunInterval.Stop()
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        service.Dispose()
     End Sub
 
     ''' <summary>Writes ETPOS_Info.xml with its inline schema, one row for each (dealer, showroom, location).</summary>
@@ -58,7 +52,7 @@ Public Class ServiceTests
     Public Sub TickWithoutSettingsLogsAnError()
         File.Delete(settingsFile)
         Tick()
-        Assert.StartsWith("Error:", File.ReadAllLines(logFile).Last().Split(New String() {"] "}, 2, StringSplitOptions.None)(1))
+        Assert.Contains("] Error:", File.ReadAllLines(logFile).Last())
     End Sub
 
     <Fact>
