@@ -104,7 +104,7 @@ Public Class Service1
         ' Add code here to perform any tear-down necessary to stop your service.
         TimeRunInterval.Stop()
         TimeRunInterval.Enabled = False
-        For i As Integer = 0 To myThreadpool.Count
+        For i As Integer = 0 To myThreadpool.Count - 1
             Try
                 CType(myThreadpool.Item(i), Thread).Abort()
             Catch ex As Exception
@@ -122,6 +122,9 @@ Public Class Service1
     ''' </summary>
     Private Sub TimeRunInterval_Elapsed(ByVal sender As System.Object, ByVal e As System.Timers.ElapsedEventArgs) Handles TimeRunInterval.Elapsed
 
+        For i As Integer = myThreadpool.Count - 1 To 0 Step -1
+            If Not CType(myThreadpool.Item(i), Thread).IsAlive Then myThreadpool.RemoveAt(i)
+        Next
         Dim mythread As New System.Threading.Thread(AddressOf Customer_Data)
         mythread.Name = "Thread" & myThreadpool.Count
         myThreadpool.Add(mythread)
@@ -142,7 +145,7 @@ Public Class Service1
             myDataSet.ReadXml(SettingXML, XmlReadMode.ReadSchema)
         End If
 
-        For Each row In myDataSet.Tables(0).Rows
+        For Each row As DataRow In myDataSet.Tables(0).Rows
             dealer_id = row("Dealer_id")
             showroom_id = row("Showroom_id")
             location = row("Location")
@@ -162,7 +165,7 @@ Public Class Service1
             Dim ds As DataSet = proxy.get_ObrenorData(dealer_id, showroom_id)
 
             If Not ds.Tables(0).Rows.Count = 0 Then
-                For Each row In ds.Tables(0).Rows
+                For Each row As DataRow In ds.Tables(0).Rows
                     Dim customer_name As String
                     ' Builds "Last First" and turns characters that are illegal in file names into
                     ' underscores, e.g. "O/Brien Ann" becomes "O_Brien Ann".
@@ -174,7 +177,9 @@ Public Class Service1
 
                     ' Customers whose cleaned names match write to the same file, and the later
                     ' write replaces the earlier one.
-                    ds.WriteXml(location & "\" & customer_name & ".xml", XmlWriteMode.IgnoreSchema)
+                    Dim customer As DataSet = ds.Clone()
+                    customer.Tables(0).ImportRow(row)
+                    customer.WriteXml(location & "\" & customer_name & ".xml", XmlWriteMode.IgnoreSchema)
 
                 Next
             End If

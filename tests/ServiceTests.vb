@@ -46,6 +46,20 @@ Public Class ServiceTests
         Tick()
         Assert.Equal(New String() {"O_Brien Ann.xml", "Smith John.xml"}, Directory.GetFiles(folder).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(n) n, StringComparer.Ordinal))
         Assert.Empty(Directory.GetFiles(earlier))
+        Dim written As New DataSet
+        written.ReadXml(Path.Combine(folder, "Smith John.xml"))
+        Assert.Equal("Smith", written.Tables(0).Rows.Cast(Of DataRow).Single()("Last_name"))
+    End Sub
+
+    <Fact>
+    Public Sub TicksDropTheirFinishedThreads()
+        File.Delete(settingsFile)
+        service.TimeRunInterval.Interval = 20
+        service.TimeRunInterval.Start()
+        Thread.Sleep(1000)
+        service.TimeRunInterval.Stop()
+        Dim pool As ArrayList = GetType(Service1).GetField("myThreadpool", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(service)
+        Assert.InRange(pool.Count, 1, 10)
     End Sub
 
     <Fact>
