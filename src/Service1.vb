@@ -49,7 +49,6 @@ Public Class Service1
     Dim bFirstPool As Boolean
     Dim dealer_id, showroom_id As Integer
     Dim location As String
-    Dim row As DataRow
 
     'NOTE: The following procedure is required by the Component Designer
     'It can be modified using the Component Designer.  Do not modify it
@@ -81,8 +80,6 @@ Public Class Service1
 #End Region
 
     Protected Overrides Sub OnStart(ByVal args() As String)
-        ' Add code here to start your service. Processing in the Start 
-        ' method should return immediately.
         ' Add code here to start your service. Processing in the Start 
         ' method should return immediately.
 
@@ -159,8 +156,6 @@ Public Class Service1
 
             GetXML_Info()
 
-            Dim xmlfolder As String = AppDomain.CurrentDomain.BaseDirectory
-
             Dim proxy As New lanvoNia.WebReference.Service1
             Dim ds As DataSet = proxy.get_ObrenorData(dealer_id, showroom_id)
 
@@ -196,16 +191,15 @@ Public Class Service1
     ''' </summary>
     Private Function WriteLog(ByVal strData As String) As Boolean
 
-        Dim mpath As String = AppDomain.CurrentDomain.BaseDirectory
-        Dim V As String = Path.Combine(mpath, "Exportlog.Log")
-        If File.Exists(V) = True Then
-            Dim fileCreationTime As DateTime = System.IO.File.GetCreationTime(V)
+        Dim logFile As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Exportlog.Log")
+        If File.Exists(logFile) = True Then
+            Dim fileCreationTime As DateTime = System.IO.File.GetCreationTime(logFile)
             ' DateDiff by Day counts day boundaries crossed, so a log created on the 1st gives 8
             ' on the 9th and is deleted, starting a fresh log.
             Dim iDiff As Integer = DateDiff(DateInterval.Day, fileCreationTime, DateTime.Now)
             If iDiff > 7 Then
 
-                File.Delete(V)
+                File.Delete(logFile)
 
 
             End If
@@ -215,7 +209,7 @@ Public Class Service1
 
         strData = "[ " & DateTime.Now.ToString & " ] " & strData & vbCrLf
         Try
-            sw = New StreamWriter(V, True)
+            sw = New StreamWriter(logFile, True)
             sw.Write(strData)
 
             sw.Close()
