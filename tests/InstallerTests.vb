@@ -1,10 +1,5 @@
-Imports System.ComponentModel
-Imports System.Configuration.Install
-Imports System.ServiceProcess
-Imports Xunit
-
 Public Class InstallerTests
-    ''' <summary>Job 6: as installutil does, finds the RunInstaller(True) class in the exe, installs and uninstalls it.</summary>
+    ''' <summary>As installutil does, finds the RunInstaller(True) class in the exe, installs and uninstalls it.</summary>
     <Fact>
     Public Sub InstallsAndUninstallsTheServiceAsInstallUtilDoes()
         Dim found As Installer = GetType(ProjectInstaller).Assembly.GetTypes().

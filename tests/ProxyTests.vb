@@ -1,11 +1,9 @@
-Imports Xunit
-
 Public Class ProxyTests
     Private Shared Function Names(ByVal customers As DataSet) As String
         Return String.Join(",", customers.Tables(0).Rows.Cast(Of DataRow)().Select(Function(r) r("Last_name") & " " & r("First_name")))
     End Function
 
-    ''' <summary>Job 7: the proxy, pointed by its setting at the stand-in, asks for one dealer's showroom.</summary>
+    ''' <summary>The proxy, pointed by its setting at the stand-in, asks for one dealer's showroom.</summary>
     <Fact>
     Public Sub ReturnsTheCustomersOfTheShowroomAskedFor()
         Dim proxy As New WebReference.Service1

@@ -1,8 +1,4 @@
-Imports System.IO
-Imports System.Threading
-Imports Xunit
-
-''' <summary>Jobs 2, 3 and 5 on a Service1 in this process; its settings and log lie beside the tests.</summary>
+''' <summary>A Service1 in this process; its settings and log lie beside the tests.</summary>
 Public Class ServiceTests
     Private ReadOnly service As New Service1
     Private ReadOnly settingsFile As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ETPOS_Info.xml")
@@ -82,7 +78,7 @@ Public Class ServiceTests
     End Sub
 End Class
 
-''' <summary>Jobs 1 and 4: the service started under mono-service as the README does, then stopped through its lock file.</summary>
+''' <summary>The service started under mono-service as the README does, then stopped through its lock file.</summary>
 Public Class ServiceHostTests
     <Fact>
     Public Sub StartsExportsOnTheTimerAndStops()

@@ -1,7 +1,3 @@
-Imports System.IO
-Imports System.Net
-Imports System.Xml
-
 ''' <summary>
 ''' Stand-in for the remote export web service: answers the SOAP call get_ObrenorData on
 ''' http://127.0.0.1:8642/obreNor_Export_WebService1/Service1.asmx with the customers of the asked
